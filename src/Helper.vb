@@ -19,8 +19,8 @@ Public Class Helper
     Dim DetailsResponse As AmazonDetailsResponse
 
     ''' <summary>
-    ''' Only numeric fields are set here; string fields such as ScreenName stay Nothing, so callers
-    ''' must set ScreenName before FilterLowest reads it.
+    ''' Only numeric fields are set here; string fields such as ScreenName stay Nothing until
+    ''' GetDetails copies them from the request, before FilterLowest reads them.
     ''' </summary>
     Public Sub New()
         DetailsResponse.NumberOfDiscs = 0
@@ -211,5 +211,17 @@ Public Class Helper
     ''' helper.
     ''' </summary>
     Event ThreadComplete(ByVal AmazonDetailsResult As AmazonDetailsResponse)
+
+    ''' <summary>
+    ''' Works out one item's figures from its offers table and hands them on through ThreadComplete.
+    ''' </summary>
+    Public Sub GetDetails(ByVal Parameters As AmazonRequestParameters, ByVal Offers As DataTable)
+        DetailsResponse.ItemCodeType = Parameters.ItemCodeType
+        DetailsResponse.ItemID = Parameters.ItemID
+        DetailsResponse.ItemRow = Parameters.ItemRow
+        DetailsResponse.ScreenName = Parameters.ScreenName
+        FilterLowest(Offers)
+        RaiseEvent ThreadComplete(DetailsResponse)
+    End Sub
 
 End Class
