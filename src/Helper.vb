@@ -189,8 +189,9 @@ Public Class Helper
                 End If
             End If
         Catch ex As Exception
-            ' The error is logged and not rethrown. Fields filled before the failure keep their
-            ' new values, and the rest keep their old ones.
+            ' The error is logged and not rethrown; its message goes to ErrorString so the caller
+            ' knows that fields filled before the failure are new and the rest keep their old ones.
+            Me.DetailsResponse.ErrorString = ex.Message
             hfloggerHelp.Log("Exception", "Exception" & ex.Message & Chr(13) & Chr(10) & ex.StackTrace.ToString)
         End Try
 

@@ -60,14 +60,14 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub AnErrorIsLoggedAndThreadCompleteStillComes()
+    Public Sub AnErrorIsLoggedAndHandedOnInErrorString()
         Dim table = Offers({"ourshop", 2, "new", 11})
         table.Columns.Remove("Price")
         Dim log As New IO.StringWriter
         Dim standardError = Console.Error
         Console.SetError(log)
         Try
-            Assert.Equal(7, Details("ourshop", table).ItemRow)
+            Assert.Contains("Price", Details("ourshop", table).ErrorString)
         Finally
             Console.SetError(standardError)
         End Try
