@@ -192,7 +192,7 @@ Public Class Helper
             ' The error is logged and not rethrown; its message goes to ErrorString so the caller
             ' knows that fields filled before the failure are new and the rest keep their old ones.
             Me.DetailsResponse.ErrorString = ex.Message
-            hfloggerHelp.Log("Exception", "Exception" & ex.Message & Chr(13) & Chr(10) & ex.StackTrace.ToString)
+            hfloggerHelp.Log("Exception", "Exception" & ex.Message & vbCrLf & ex.StackTrace)
         End Try
 
     End Sub
